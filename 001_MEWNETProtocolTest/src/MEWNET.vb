@@ -54,6 +54,7 @@ Public Class mewnet
             _serialPort.Handshake = Handshake.None
             _serialPort.StopBits = StopBits.One
             ' The encoding applies to Write and ReadTo only; _serialRead reads raw bytes.
+            Text.Encoding.RegisterProvider(Text.CodePagesEncodingProvider.Instance)
             _serialPort.Encoding = Text.Encoding.GetEncoding("Shift_JIS")
             ' These 2000 ms bound both ReadTo and the stopwatch loop in _serialRead.
             _serialPort.ReadTimeout = 2000

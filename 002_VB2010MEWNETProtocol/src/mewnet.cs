@@ -46,6 +46,7 @@ namespace VB2010_MEWNET_Protocol{
         /// </summary>
         public void Serial_Open(int Portnum) {
             try {
+                System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance);
                 _serialPort = new SerialPort {
                         PortName = "COM" + Portnum,
                         BaudRate = 38400,
@@ -74,7 +75,7 @@ namespace VB2010_MEWNET_Protocol{
                 _serialPort.Close();
             }catch (Exception e){
                 ExceptionCount_Misc++;
-                throw new Exception("Serial_Open Exception \r\n" + e.Message);
+                throw new Exception("Serial_Close Exception \r\n" + e.Message);
             }
         }
 
@@ -675,8 +676,10 @@ namespace VB2010_MEWNET_Protocol{
             }catch (ApplicationException e) {
                 throw new ApplicationException(funcName + e.Message);
             } catch (TimeoutException e) {
+                ExceptionCount_Tmout++;
                 throw new TimeoutException(funcName + e.Message);
             } catch (Exception e) {
+                ExceptionCount_Misc++;
                 throw new Exception(funcName + e.Message);
             }
         }
@@ -790,8 +793,10 @@ namespace VB2010_MEWNET_Protocol{
             }catch (ApplicationException e) {
                 throw new ApplicationException(funcName + e.Message);
             }catch (TimeoutException e) {
+                ExceptionCount_Tmout++;
                 throw new TimeoutException(funcName + e.Message);
             }catch (Exception e) {
+                ExceptionCount_Misc++;
                 throw new Exception(funcName + e.Message);
             }
         }
