@@ -1,6 +1,3 @@
-Imports MEWNET_ProtocolTest
-Imports Xunit
-
 ' One test a job of mewnet, each through its public calls against the stand-in.
 Public Class JobTests
     Implements IClassFixture(Of StandIn), IDisposable
