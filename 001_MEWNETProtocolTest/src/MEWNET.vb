@@ -874,7 +874,7 @@ Public Class mewnet
             If siz <> 8 Then
                 sndstr = String.Format("%01#RCCR{0:D4}{1:D4}", adr, adr)
             Else
-                sndstr = String.Format("%01#RCCR{0:D4}{1:D4}", adr, adr + 2)
+                sndstr = String.Format("%01#RCCR{0:D4}{1:D4}", adr, adr + 1)
             End If
             sndstr = _add_bcc(sndstr)
             _serialPort.DiscardInBuffer()

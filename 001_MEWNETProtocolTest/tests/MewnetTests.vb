@@ -89,6 +89,8 @@ Public Class JobTests
         Assert.Equal(&HA5, plc.rio_in(5, 1))
         plc.rio_out(&H12345678, 8, 8)
         Assert.Equal(&H12345678, plc.rio_in(8, 8))
+        plc.rio_out(&H12345678, 1796, 8)
+        Assert.Equal(&H12345678, plc.rio_in(1796, 8))
     End Sub
 
     <Fact>

@@ -888,7 +888,7 @@ namespace VB2010_MEWNET_Protocol{
                 string _snd;
                 if (siz != (int) Size.Lng) _snd = string.Format("%01#RCCR{0:D4}{1:D4}", adr, adr);
                 else {
-                    _snd = string.Format("%01#RCCR{0:D4}{1:D4}", adr, adr + 2);
+                    _snd = string.Format("%01#RCCR{0:D4}{1:D4}", adr, adr + 1);
                 }
 
                 // BCCSの付加

@@ -85,6 +85,8 @@ namespace VB2010_MEWNET_Protocol.Tests {
             plc.rio_off(3);
             Assert.Equal(0, plc.rio_sw(3));
             Assert.Equal(1, plc.rio_sw(12));
+            plc.rio_on(14384);
+            Assert.Equal(0x10000, plc.rio_in(1796, 8));
         }
 
         [Fact]
