@@ -2,7 +2,6 @@ using System;
 using System.IO.Ports;
 using System.Diagnostics;
 using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 
 namespace VB2010_MEWNET_Protocol{
     /// <summary>
@@ -173,11 +172,11 @@ namespace VB2010_MEWNET_Protocol{
 
                     tmp = (read_byte & 0x00FF);
                     if (tmp == 0) break;
-                    func_res += Conversions.ToString(Strings.Chr(tmp));
+                    func_res += Strings.Chr(tmp);
 
                     tmp = (read_byte >> 8 & 0x00FF);
                     if (tmp == 0) break;
-                    func_res += Conversions.ToString(Strings.Chr(tmp));
+                    func_res += Strings.Chr(tmp);
                 }
                 return func_res;
             }catch (ApplicationException e) {
@@ -230,7 +229,7 @@ namespace VB2010_MEWNET_Protocol{
 
 
                 // エラー発生時
-                if (Operators.CompareString(Conversions.ToString(_resp[3]), "!", false) == 0) {
+                if (_resp[3] == '!') {
                     ExceptionCount_Res++;
                     ans_err = _resp.Substring(4, 2);
                     var _err = System.Convert.ToInt32(ans_err, 16) * -1;
@@ -280,7 +279,7 @@ namespace VB2010_MEWNET_Protocol{
                 var _resp = _serialRead();
 
                 // GRがエラーを返してきたとき
-                if (Operators.CompareString(Conversions.ToString(_resp[3]), "!", false) == 0) {
+                if (_resp[3] == '!') {
                     ExceptionCount_Res++;
                     ans_err = _resp.Substring(4, 2);
                     var _err = System.Convert.ToInt32(ans_err, 16) * -1;
@@ -397,7 +396,7 @@ namespace VB2010_MEWNET_Protocol{
                 var _resp = this._serialPort.ReadTo("\r");
 
                 // GRがエラーを返してきたとき
-                if (Operators.CompareString(Conversions.ToString(_resp[3]), "!", false) == 0) {
+                if (_resp[3] == '!') {
                     ExceptionCount_Res++;
                     reg = _resp.Substring(4, 2);
                     var _err = System.Convert.ToInt32(reg, 16) * -1;
@@ -504,7 +503,7 @@ namespace VB2010_MEWNET_Protocol{
                 var _resp = this._serialPort.ReadTo("\r");
 
                 // GRがエラーを返してきたとき
-                if (Operators.CompareString(Conversions.ToString(_resp[3]), "!", false) == 0) {
+                if (_resp[3] == '!') {
                     ExceptionCount_Res++;
                     ans_err = _resp.Substring(4, 2);
                     var _err = System.Convert.ToInt32(ans_err, 16) * -1;
@@ -551,7 +550,7 @@ namespace VB2010_MEWNET_Protocol{
                 var _resp = this._serialRead();
 
                 // GRがエラーを返してきたとき
-                if (Operators.CompareString(Conversions.ToString(_resp[3]), "!", false) == 0) {
+                if (_resp[3] == '!') {
                     ExceptionCount_Res++;
                     ans_err = _resp.Substring(4, 2);
                     var _err = System.Convert.ToInt32(ans_err, 16) * -1;
@@ -612,7 +611,7 @@ namespace VB2010_MEWNET_Protocol{
                 var _resp = this._serialPort.ReadTo("\r");
 
                 // GRがエラーを返してきたとき
-                if (Operators.CompareString(Conversions.ToString(_resp[3]), "!", false) == 0) {
+                if (_resp[3] == '!') {
                     ExceptionCount_Res++;
                     reg = _resp.Substring(4, 2);
                     var _err = System.Convert.ToInt32(reg, 16) * -1;
@@ -656,7 +655,7 @@ namespace VB2010_MEWNET_Protocol{
                 var _resp = this._serialPort.ReadTo("\r");
 
                 // GRがエラーを返してきたとき
-                if (Operators.CompareString(Conversions.ToString(_resp[3]), "!", false) == 0) {
+                if (_resp[3] == '!') {
                     ExceptionCount_Res++;
                     reg = _resp.Substring(4, 2);
                     var _err = System.Convert.ToInt32(reg, 16) * -1;
@@ -773,7 +772,7 @@ namespace VB2010_MEWNET_Protocol{
                 var _resp = this._serialPort.ReadTo("\r");
 
                 // GRがエラーを返してきたとき
-                if (Operators.CompareString(Conversions.ToString(_resp[3]), "!", false) == 0) {
+                if (_resp[3] == '!') {
                     ExceptionCount_Res++;
                     reg = _resp.Substring(4, 2);
                     var _err = System.Convert.ToInt32(reg, 16) * -1;
@@ -899,7 +898,7 @@ namespace VB2010_MEWNET_Protocol{
                 this._serialPort.Write(_snd + "\r");
                 var _resp = _serialRead();
                 // GRがエラーを返してきたとき
-                if (Operators.CompareString(Conversions.ToString(_resp[3]), "!", false) == 0) {
+                if (_resp[3] == '!') {
                     ExceptionCount_Res++;
                     ans_err = _resp.Substring(4, 2);
                     var _err = System.Convert.ToInt32(ans_err, 16) * -1;
@@ -958,7 +957,7 @@ namespace VB2010_MEWNET_Protocol{
                 Debug.Print(_resp);
 
                 // GRがエラーを返してきたとき
-                if (Operators.CompareString(Conversions.ToString(_resp[3]), "!", false) == 0) {
+                if (_resp[3] == '!') {
                     ExceptionCount_Res++;
                     reg = _resp.Substring(4, 2);
                     var _err = System.Convert.ToInt32(reg, 16) * -1;
@@ -999,8 +998,8 @@ namespace VB2010_MEWNET_Protocol{
 
             while (true) {
                 if (this._serialPort.BytesToRead > 0) {
-                    tmp = Conversions.ToString(Strings.ChrW(this._serialPort.ReadByte()));
-                    if (Operators.CompareString(tmp, "\r", false) == 0) {
+                    tmp = Strings.ChrW(this._serialPort.ReadByte()).ToString();
+                    if (tmp == "\r") {
                         break;
                     }
 
