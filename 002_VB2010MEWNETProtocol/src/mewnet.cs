@@ -112,7 +112,7 @@ namespace VB2010_MEWNET_Protocol{
             try {
                 return _mbk_read(adr, siz);
             }catch (ApplicationException e) {
-                throw new ApplicationException(funcName + e.Message); ;
+                throw new ApplicationException(funcName + e.Message);
             }catch (TimeoutException e) {
                 throw new TimeoutException(funcName + e.Message);
             }catch (Exception e) {
@@ -134,18 +134,18 @@ namespace VB2010_MEWNET_Protocol{
             stridx = 0;
             try {
                 for (i = 0; i <= (str.Length / 2 - 1); i++) {
-                    _mbk_write(Strings.Asc(str[stridx]) + (Strings.Asc(str[stridx + 1]) << 8), adr + i, 4);
+                    _mbk_write(Strings.Asc(str[stridx]) + (Strings.Asc(str[stridx + 1]) << 8), adr + i, (int) Size.Wrd);
                     stridx += 2;
                 }
                 // After the loop, i equals str.Length / 2, so the last word goes right after the
                 // pairs.
-                if (str.Length % 2 == 1) _mbk_write(Strings.Asc(str[stridx]), adr + i, 4);
+                if (str.Length % 2 == 1) _mbk_write(Strings.Asc(str[stridx]), adr + i, (int) Size.Wrd);
                 else {
-                    _mbk_write(0, adr + i, 4);
+                    _mbk_write(0, adr + i, (int) Size.Wrd);
                 }
 
             }catch (ApplicationException e) {
-                throw new ApplicationException(funcName + e.Message); ;
+                throw new ApplicationException(funcName + e.Message);
             }catch (TimeoutException e) {
                 throw new TimeoutException(funcName + e.Message);
             }catch (Exception e) {
@@ -168,7 +168,7 @@ namespace VB2010_MEWNET_Protocol{
             int read_byte;
             try {
                 for (var i = 0; i <= 120; i++) {
-                    read_byte = _mbk_read(adr + i, 4);
+                    read_byte = _mbk_read(adr + i, (int) Size.Wrd);
 
                     tmp = (read_byte & 0x00FF);
                     if (tmp == 0) break;
@@ -294,15 +294,14 @@ namespace VB2010_MEWNET_Protocol{
 
                 int k = 0;
                 if (siz == (int) Size.Lng) {
-                    double i;
-                    for (i = 6; i <= (cnt / 2 * 8 + 5); i += 8) {
+                    for (var i = 6; i <= (cnt / 2 * 8 + 5); i += 8) {
                         ans_err = "";
                         // A Lng value is eight hex digits. They are reordered 6-7, 4-5, 2-3, 0-1
                         // from i, so "78563412" becomes 0x12345678.
-                        ans_err += _resp.Substring((int)Math.Round(i + 6), 2);
-                        ans_err += _resp.Substring((int)Math.Round(i + 4), 2);
-                        ans_err += _resp.Substring((int)Math.Round(i + 2), 2);
-                        ans_err += _resp.Substring((int)Math.Round(i), 2);
+                        ans_err += _resp.Substring(i + 6, 2);
+                        ans_err += _resp.Substring(i + 4, 2);
+                        ans_err += _resp.Substring(i + 2, 2);
+                        ans_err += _resp.Substring(i, 2);
                         res[k] = System.Convert.ToInt32(ans_err, 16);
                         k++;
                     }
@@ -414,7 +413,7 @@ namespace VB2010_MEWNET_Protocol{
                 reg = _resp.Substring(8, 2);
                 reg += _resp.Substring(6, 2);
 
-                return (Convert.ToInt16(reg, 16) >> (bit_pos & 0xF) & 1) & 0xffff;
+                return Convert.ToInt16(reg, 16) >> (bit_pos & 0xF) & 1;
             }catch (ApplicationException e) {
                 throw new ApplicationException(funcName + "ApplicationException \r\n" + e.Message);
             } catch (TimeoutException e) {
@@ -671,7 +670,7 @@ namespace VB2010_MEWNET_Protocol{
                 reg = _resp.Substring(8, 2);
                 reg += _resp.Substring(6, 2);
 
-                return (Convert.ToInt16(reg, 16) >> (bit_pos & 0xF) & 1) & 0xffff;
+                return Convert.ToInt16(reg, 16) >> (bit_pos & 0xF) & 1;
             }catch (ApplicationException e) {
                 throw new ApplicationException(funcName + e.Message);
             } catch (TimeoutException e) {
@@ -695,9 +694,7 @@ namespace VB2010_MEWNET_Protocol{
 
             try {
                 int bt_ptr = adr % 2;
-                // Uses the non-short-circuit &, so both sides are evaluated. The result is the
-                // same as with &&.
-                if (siz != (int) Size.Byt & bt_ptr != 0) throw new ApplicationException("ApplicationException\r\n-3");
+                if (siz != (int) Size.Byt && bt_ptr != 0) throw new ApplicationException("ApplicationException\r\n-3");
                 adr = adr / 2 + 100;
                 var dat = this._rmio_read(adr, siz);
                 if (siz == (int) Size.Byt) {
@@ -721,7 +718,7 @@ namespace VB2010_MEWNET_Protocol{
             string funcName = System.Reflection.MethodBase.GetCurrentMethod().Name + " ";
 
             try {
-                _io_onoff(prt, 1, 0x64);
+                _io_onoff(prt, 1, 100);
             }catch (ApplicationException e) {
                 throw new ApplicationException(funcName + e.Message);
             }catch (TimeoutException e) {
@@ -738,7 +735,7 @@ namespace VB2010_MEWNET_Protocol{
             string funcName = System.Reflection.MethodBase.GetCurrentMethod().Name + " ";
 
             try {
-                _io_onoff(prt, 0, 0x64);
+                _io_onoff(prt, 0, 100);
             }catch (ApplicationException e) {
                 throw new ApplicationException(funcName + e.Message);
             }catch (TimeoutException e) {
@@ -788,7 +785,7 @@ namespace VB2010_MEWNET_Protocol{
                 reg = _resp.Substring(8, 2);
                 reg += _resp.Substring(6, 2);
 
-                return (Convert.ToInt16(reg, 16) >> (bit_pos & 0xF) & 1) & 0xffff;
+                return Convert.ToInt16(reg, 16) >> (bit_pos & 0xF) & 1;
             }catch (ApplicationException e) {
                 throw new ApplicationException(funcName + e.Message);
             }catch (TimeoutException e) {
@@ -814,7 +811,7 @@ namespace VB2010_MEWNET_Protocol{
                 // mio_sw. For example, -1 becomes byte 0 of register 200.
                 adr = (adr * -1) - 1;
                 int bt_ptr = adr % 2;
-                if (siz != (int) Size.Byt & bt_ptr != 0) throw new ApplicationException("ApplicationException\r\n-3");
+                if (siz != (int) Size.Byt && bt_ptr != 0) throw new ApplicationException("ApplicationException\r\n-3");
                 adr = adr / 2 + 200;
                 var dat = this._rmio_read(adr, siz);
                 if (siz == (int) Size.Byt) {
@@ -839,10 +836,9 @@ namespace VB2010_MEWNET_Protocol{
             string funcName = (methodBase == null) ? "" : (methodBase.Name + " ");
 
             try {
-                // Same negative-to-0-origin conversion as in mio_sw. The offset 0xC8 is register
-                // 200.
+                // Same negative-to-0-origin conversion as in mio_sw.
                 prt = prt * -1 - 1;
-                _io_onoff(prt, 1, 0xC8);
+                _io_onoff(prt, 1, 200);
             } catch (ApplicationException e) {
                 throw new ApplicationException(funcName + e.Message);
             } catch (TimeoutException e) {
@@ -863,7 +859,7 @@ namespace VB2010_MEWNET_Protocol{
 
             try {
                 prt = prt * -1 - 1;
-                _io_onoff(prt, 0, 0xC8);
+                _io_onoff(prt, 0, 200);
             }catch (ApplicationException e) {
                 throw new ApplicationException(funcName + e.Message);
             }catch (TimeoutException e) {
@@ -1020,8 +1016,7 @@ namespace VB2010_MEWNET_Protocol{
        private string _add_bcc(string st)
         {
             int bcc = 0;
-            string cmd = st;
-            foreach (var c in cmd)
+            foreach (var c in st)
             {
                 bcc ^= Strings.Asc(c);
             }
