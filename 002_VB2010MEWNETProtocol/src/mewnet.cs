@@ -165,16 +165,16 @@ namespace VB2010_MEWNET_Protocol{
             string funcName = (methodBase == null) ? "" : (methodBase.Name + " ");
 
             func_res = "";
-            int read_byte;
+            int read_word;
             try {
                 for (var i = 0; i <= 120; i++) {
-                    read_byte = _mbk_read(adr + i, (int) Size.Wrd);
+                    read_word = _mbk_read(adr + i, (int) Size.Wrd);
 
-                    tmp = (read_byte & 0x00FF);
+                    tmp = (read_word & 0x00FF);
                     if (tmp == 0) break;
                     func_res += Strings.Chr(tmp);
 
-                    tmp = (read_byte >> 8 & 0x00FF);
+                    tmp = (read_word >> 8 & 0x00FF);
                     if (tmp == 0) break;
                     func_res += Strings.Chr(tmp);
                 }
