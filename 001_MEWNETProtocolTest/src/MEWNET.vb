@@ -257,15 +257,15 @@ Public Class mewnet
             End If
             aryindex = 0
             If siz = 8 Then
-                Dim pos As Double
+                Dim pos As Integer
                 ' Data starts at index 6, and each 32-bit value is 8 hex digits with the byte
                 ' order reversed. With a doubled cnt of 4, pos takes the values 6 and 14.
                 For pos = 6 To cnt / 2 * 8 + 5 Step 8
                     errcod = ""
-                    errcod += ansstr.Substring(CInt(pos + 6), 2)
-                    errcod += ansstr.Substring(CInt(pos + 4), 2)
-                    errcod += ansstr.Substring(CInt(pos + 2), 2)
-                    errcod += ansstr.Substring(CInt(pos), 2)
+                    errcod += ansstr.Substring(pos + 6, 2)
+                    errcod += ansstr.Substring(pos + 4, 2)
+                    errcod += ansstr.Substring(pos + 2, 2)
+                    errcod += ansstr.Substring(pos, 2)
                     res(aryindex) = Convert.ToInt32(errcod, 16)
                     aryindex += 1
                 Next
@@ -363,7 +363,7 @@ Public Class mewnet
             errcod += ansstr.Substring(6, 2)
             ' The word arrives low byte first, so the bytes are swapped before parsing. The shift
             ' and And 1 give 0 or 1 even when bit 15 makes the Int16 negative.
-            Return CShort(Convert.ToInt16(errcod, 16) >> (sprt And &HF)) And 1
+            Return (Convert.ToInt16(errcod, 16) >> (sprt And &HF)) And 1
         Catch ex As ApplicationException
             Throw New ApplicationException(DebugString & ex.Message)
         Catch ex As TimeoutException
@@ -580,7 +580,7 @@ Public Class mewnet
             errcod = ""
             errcod += ansstr.Substring(8, 2)
             errcod += ansstr.Substring(6, 2)
-            Return CShort(Convert.ToInt16(errcod, 16) >> (sprt And &HF)) And 1
+            Return (Convert.ToInt16(errcod, 16) >> (sprt And &HF)) And 1
         Catch ex As ApplicationException
             Throw New ApplicationException(DebugString & ex.Message)
         Catch ex As TimeoutException
@@ -741,7 +741,7 @@ Public Class mewnet
             errcod = ""
             errcod += ansstr.Substring(8, 2)
             errcod += ansstr.Substring(6, 2)
-            Return CShort(Convert.ToInt16(errcod, 16) >> (sprt And &HF)) And 1
+            Return (Convert.ToInt16(errcod, 16) >> (sprt And &HF)) And 1
         Catch ex As ApplicationException
             Throw New ApplicationException(DebugString & ex.Message)
         Catch ex As TimeoutException
@@ -1042,7 +1042,6 @@ Public Class mewnet
         ' The checksum is the XOR of every character before it, added as two uppercase hex digits.
         ' For "%01" alone that is 25 xor 30 xor 31 = 24.
         _add_bcc = st + bcc.ToString("X2")
-        _add_bcc = _add_bcc
     End Function
 
     Private Function _check_bcc(ByVal ans As String) As Boolean
