@@ -118,16 +118,16 @@ Public Class mewnet
             ' Packs two characters per register, first character in the low byte. "ABC" writes 'A'
             ' + 'B'*256 to adr and 'C' alone to adr+1.
             For i = 0 To str.Length \ 2 - 1
-                _mbk_write(Asc(str(d)) + (Asc(str(d + 1)) << 8), adr + i, 4)
+                _mbk_write(Asc(str(d)) + (Asc(str(d + 1)) << 8), adr + i, Size.Wrd)
                 d += 2
             Next
             ' After the loop, i equals Length \ 2, so the tail goes to the next register. An even
             ' length gets a zero register, so a zero byte always ends the text. An empty string
             ' writes just 0 to adr.
             If str.Length Mod 2 = 1 Then
-                _mbk_write(Asc(str(d)), adr + i, 4)
+                _mbk_write(Asc(str(d)), adr + i, Size.Wrd)
             Else
-                _mbk_write(0, adr + i, 4)
+                _mbk_write(0, adr + i, Size.Wrd)
             End If
         Catch ex As ApplicationException
             Throw New ApplicationException(DebugString & ex.Message)
@@ -149,7 +149,7 @@ Public Class mewnet
             ' Reads at most 121 registers (242 characters), one request per register. It stops at
             ' the first zero byte, low byte first, the same layout mbk_write_str uses.
             For i As Integer = 0 To 120
-                Dim dat As Integer = _mbk_read(adr + i, 4)
+                Dim dat As Integer = _mbk_read(adr + i, Size.Wrd)
                 ch = &HFF And dat
                 If ch = 0 Then Exit For ' for LSB Byte
                 str += Chr(ch)
@@ -181,7 +181,7 @@ Public Class mewnet
         Try
             ' With siz 8 each dat element fills two registers, low word first, so topadr 100 with
             ' cnt 3 covers 100 to 105. dat needs at least cnt elements.
-            If siz = 8 Then
+            If siz = Size.Lng Then
                 sndstr = String.Format("%01#WDD{0:D5}{1:D5}", topadr, topadr + cnt * 2 - 1)
                 For i = 0 To cnt - 1
                     sndstr += String.Format("{0:X2}{1:X2}{2:X2}{3:X2}", (&HFF And dat(i)), (&HFF And (dat(i) >> 8)), (&HFF And (dat(i) >> 16)), (&HFF And (dat(i) >> 24)))
@@ -235,7 +235,7 @@ Public Class mewnet
 
         Try
             Dim aryindex As Integer
-            If siz = 8 Then
+            If siz = Size.Lng Then
                 ' cnt becomes the register count here. The loops below still fill only the
                 ' caller's original cnt entries, and res must hold that many.
                 cnt = cnt * 2
@@ -256,7 +256,7 @@ Public Class mewnet
                 Throw New ApplicationException("-2")
             End If
             aryindex = 0
-            If siz = 8 Then
+            If siz = Size.Lng Then
                 Dim pos As Integer
                 ' Data starts at index 6, and each 32-bit value is 8 hex digits with the byte
                 ' order reversed. With a doubled cnt of 4, pos takes the values 6 and 14.
@@ -277,7 +277,7 @@ Public Class mewnet
                     errcod = ""
                     errcod += ansstr.Substring(pos + 2, 2)
                     errcod += ansstr.Substring(pos, 2)
-                    If siz = 2 Then
+                    If siz = Size.Int Then
                         res(aryindex) = Convert.ToInt16(errcod, 16)
                     Else
                         res(aryindex) = Convert.ToInt32(errcod, 16)
@@ -426,7 +426,7 @@ Public Class mewnet
         Try
             ' A non-8 size writes one register with the low 16 bits. Size 8 writes adr and adr+1,
             ' with the low word in adr. Addresses pad to five digits.
-            If siz <> 8 Then
+            If siz <> Size.Lng Then
                 sndstr = String.Format("%01#WDD{0:D5}{1:D5}{2:X2}{3:X2}", adr, adr, (&HFF And dat), (&HFF And (dat >> 8)))
             Else
                 sndstr = String.Format("%01#WDD{0:D5}{1:D5}{2:X2}{3:X2}{4:X2}{5:X2}", adr, adr + 1, (&HFF And dat), (&HFF And (dat >> 8)), (&HFF And (dat >> 16)), (&HFF And (dat >> 24)))
@@ -464,7 +464,7 @@ Public Class mewnet
         Dim errnum As Integer
 
         Try
-            If siz <> 8 Then
+            If siz <> Size.Lng Then
                 sndstr = String.Format("%01#RDD{0:D5}{1:D5}", adr, adr)
             Else
                 sndstr = String.Format("%01#RDD{0:D5}{1:D5}", adr, adr + 1)
@@ -487,13 +487,13 @@ Public Class mewnet
             ' For size 8, the bytes at 12, 10, 8 and 6 build the high word from the second
             ' register first. Convert.ToInt32 reads 8 hex digits as two's complement, so
             ' "FFFFFFFF" gives -1.
-            If siz = 8 Then
+            If siz = Size.Lng Then
                 errcod += ansstr.Substring(12, 2)
                 errcod += ansstr.Substring(10, 2)
             End If
             errcod += ansstr.Substring(8, 2)
             errcod += ansstr.Substring(6, 2)
-            If siz = 2 Then
+            If siz = Size.Int Then
                 Return Convert.ToInt16(errcod, 16)
             End If
             Return Convert.ToInt32(errcod, 16)
@@ -601,12 +601,12 @@ Public Class mewnet
             mod1 = adr Mod 2
             ' A multi-byte read must start at an even byte address. An odd one fails with "-3"
             ' before anything is sent.
-            If (siz <> 1) And (mod1 <> 0) Then Throw New ApplicationException("ApplicationException" & vbCrLf & "-3")
+            If (siz <> Size.Byt) And (mod1 <> 0) Then Throw New ApplicationException("ApplicationException" & vbCrLf & "-3")
             ' Byte address 5 reads word 102 and returns its high byte.
             adr = (adr \ 2)
             rd = _rmio_read(adr + 100, siz)
 
-            If siz = 1 Then
+            If siz = Size.Byt Then
                 If mod1 = 0 Then
                     Return ((&HFF) And rd)
                 Else
@@ -670,7 +670,7 @@ Public Class mewnet
             End If
             _rmio_write(&HFF And dat, padr + 100, sbyt)
 
-            If siz <> &H1 Then
+            If siz <> Size.Byt Then
                 padr = (adr + 1) \ 2
                 If (adr + 1) Mod 2 = 0 Then
                     sbyt = &H0
@@ -680,7 +680,7 @@ Public Class mewnet
                 _rmio_write((dat >> 8) And &HFF, padr + 100, sbyt)
             End If
 
-            If siz = &H8 Then
+            If siz = Size.Lng Then
                 padr = (adr + 2) \ 2
                 If (adr + 2) Mod 2 = 0 Then
                     sbyt = &H0
@@ -762,11 +762,11 @@ Public Class mewnet
             ' The same negative mapping as mio_sw, so -1 is byte 0 of word 200.
             adr = ((adr * -1) - 1)
             mod1 = adr Mod 2
-            If (siz <> 1) And (mod1 <> 0) Then Throw New ApplicationException("ApplicationException" & vbCrLf & "-3")
+            If (siz <> Size.Byt) And (mod1 <> 0) Then Throw New ApplicationException("ApplicationException" & vbCrLf & "-3")
             adr = (adr \ 2)
             rd = _rmio_read(adr + 200, siz)
 
-            If siz = 1 Then
+            If siz = Size.Byt Then
                 If mod1 = 0 Then
                     Return ((&HFF) And rd)
                 Else
@@ -827,7 +827,7 @@ Public Class mewnet
             End If
             _rmio_write(&HFF And dat, padr + 200, sbyt)
 
-            If siz <> &H1 Then
+            If siz <> Size.Byt Then
                 padr = (adr + 1) \ 2
                 If (adr + 1) Mod 2 = 0 Then
                     sbyt = &H0
@@ -837,7 +837,7 @@ Public Class mewnet
                 _rmio_write((dat >> 8) And &HFF, padr + 200, sbyt)
             End If
 
-            If siz = &H8 Then
+            If siz = Size.Lng Then
                 padr = (adr + 2) \ 2
                 If (adr + 2) Mod 2 = 0 Then
                     sbyt = &H0
@@ -871,7 +871,7 @@ Public Class mewnet
         Dim sndstr As String
         Dim errnum As Integer
         Try
-            If siz <> 8 Then
+            If siz <> Size.Lng Then
                 sndstr = String.Format("%01#RCCR{0:D4}{1:D4}", adr, adr)
             Else
                 sndstr = String.Format("%01#RCCR{0:D4}{1:D4}", adr, adr + 1)
@@ -892,13 +892,13 @@ Public Class mewnet
             End If
             errcod = ""
             ' The byte order matches _mbk_read.
-            If siz = 8 Then
+            If siz = Size.Lng Then
                 errcod += ansstr.Substring(12, 2)
                 errcod += ansstr.Substring(10, 2)
             End If
             errcod += ansstr.Substring(8, 2)
             errcod += ansstr.Substring(6, 2)
-            If siz = 2 Then
+            If siz = Size.Int Then
                 Return Convert.ToInt16(errcod, 16)
             End If
             Return Convert.ToInt32(errcod, 16)
